@@ -691,8 +691,9 @@ Public Class NutritionEducationPresenter
         ' the same call.
         UpdateAppointmentStatus()
         Dim returnval As Boolean = SaveBenefitFamily()
-        If returnval Then
-            ' Rebinds to the record that was bound before the save, using its ID.
+        If returnval AndAlso cCompNtrn IsNot Nothing Then
+            ' Rebinds to the record that was bound before the save, using its ID. None is
+            ' bound once a deletion has left the participant without records.
             View.Binddata(cCompNtrn.ID)
         End If
         Return returnval
