@@ -19,19 +19,10 @@ Namespace Microsoft.Practices.CompositeUI
     ''' One work item, the root: its services, its state and the topics of its tree.
     ''' </summary>
     Public Class WorkItem
-        Private ReadOnly _state As New Hashtable
         Private ReadOnly _topics As New Dictionary(Of String, EventBroker.EventTopic)
+        Public ReadOnly State As New Hashtable
         Public ReadOnly Services As New ServiceCollection
         Public ReadOnly Items As New ManagedObjectCollection(Me)
-
-        Public Property State(ByVal key As String) As Object
-            Get
-                Return _state(key)
-            End Get
-            Set(ByVal value As Object)
-                _state(key) = value
-            End Set
-        End Property
 
         Public ReadOnly Property RootWorkItem() As WorkItem
             Get
