@@ -1,5 +1,6 @@
 Imports TALMEBEX.NutritionEducation
 Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
+Imports TALMEBEX.NutritionController.Interface.BusinessEntities
 Imports Xunit
 
 Public Class NutritionEducationTests
@@ -46,7 +47,10 @@ Public Class NutritionEducationTests
         Assert.Equal("Formula", Node(screen.tvCounselingPoints, 121).Parent.Parent.Text)
         Assert.Null(Node(screen.tvCounselingPoints, 115))
         Dim texts As List(Of String) = AllNodes(screen.tvCounselingPoints.Nodes).ConvertAll(Function(n) n.Text)
-        screen.Presenter.NutritionEducationTopicsActiveOrSelected(Nothing).ForEach(Sub(t) texts.Remove(t.Description))
+        For Each topic As cNutritionEducationTopicReadOnly In screen.Presenter.NutritionEducationTopicsActiveOrSelected(Nothing)
+            texts.Remove(topic.Description)
+            topic.cNutritionEducationSubTopicReadOnlyList.ForEach(Sub(subTopic) texts.Remove(subTopic.Description))
+        Next
         Assert.Contains("Formula", texts)
         Assert.Contains("Feeding schedules", texts)
     End Sub
