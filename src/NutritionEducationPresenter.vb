@@ -297,8 +297,8 @@ Public Class NutritionEducationPresenter
             NutritionEducationTopicsActiveByParticipant = New List(Of cNutritionEducationTopicReadOnly)
 
             ' Returns an empty list when there is no bound item, no recorded date
-            ' (Date.MinValue), no participant or no participant type.
-            If View.CurrentBoundItem Is Nothing OrElse View.CurrentBoundItem.RecordedDt.Equals(Date.MinValue) OrElse View.CurrentBoundParticipant Is Nothing OrElse View.CurrentBoundParticipant.CurrentParticipantType Is Nothing Then
+            ' (DateTimeOffset.MinValue), no participant or no participant type.
+            If View.CurrentBoundItem Is Nothing OrElse View.CurrentBoundItem.RecordedDt.Equals(DateTimeOffset.MinValue) OrElse View.CurrentBoundParticipant Is Nothing OrElse View.CurrentBoundParticipant.CurrentParticipantType Is Nothing Then
             Else
                 ' For infants, code "I" is used unless DetermineCertificationFor11MonthOld
                 ' returns True for the record date; then code "C" is used. Other participants
@@ -423,7 +423,7 @@ Public Class NutritionEducationPresenter
             NutritionPamphletsActiveByParticipant = New List(Of cNutritionEducationTopicReadOnly)
 
 
-            If View.CurrentBoundItem Is Nothing OrElse View.CurrentBoundItem.RecordedDt.Equals(Date.MinValue) OrElse View.CurrentBoundParticipant Is Nothing OrElse View.CurrentBoundParticipant.CurrentParticipantType Is Nothing Then
+            If View.CurrentBoundItem Is Nothing OrElse View.CurrentBoundItem.RecordedDt.Equals(DateTimeOffset.MinValue) OrElse View.CurrentBoundParticipant Is Nothing OrElse View.CurrentBoundParticipant.CurrentParticipantType Is Nothing Then
             Else
                 ' Same type-code choice as NutritionEducationTopicsActiveByParticipant, plus
                 ' the bound item's LA_ID.

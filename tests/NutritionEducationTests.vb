@@ -22,6 +22,17 @@ Public Class NutritionEducationTests
         Assert.Equal(screen.CurrentBoundParticipant.ID, screen.CurrentBoundItem.ParticipantID)
         Assert.Equal(12, screen.CurrentBoundItem.LA_ID)
         Assert.Equal(Date.Today, screen.CurrentBoundItem.RecordedDt.Date)
+        ' A time zone east of UTC, which Mono takes from TZ.
+        Dim zone As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            screen.btnNew.PerformClick()
+            Assert.Equal(3, screen.lstCompletedNtrEd.Items.Count)
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
     End Sub
 
     <Fact()> _
