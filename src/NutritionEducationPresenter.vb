@@ -149,9 +149,7 @@ Public Class NutritionEducationPresenter
     Public ReadOnly Property MaxNumberOfCounselingPoints() As Integer
         Get
             MaxNumberOfCounselingPoints = 10
-            Dim systemParameter As cSystemParameter
-            systemParameter = _systemParmService.GetSystemParameter("ClinicServices.MaxNutritionEdPerDate")
-            MaxNumberOfCounselingPoints = systemParameter.IntegerValue
+            MaxNumberOfCounselingPoints = _systemParmService.GetSystemParameter("ClinicServices.MaxNutritionEdPerDate").IntegerValue
 
         End Get
     End Property
@@ -452,8 +450,6 @@ Public Class NutritionEducationPresenter
     Public Sub ClearErrorMessages()
         Dim errorList As New ClientList(Of cErrorMessage)
 
-        errorList.Clear()
-
         If _strErrorMsg IsNot Nothing Then _strErrorMsg.Length = 0
         DisplayErrorMessages(errorList)
     End Sub
@@ -462,7 +458,6 @@ Public Class NutritionEducationPresenter
 
         If Not Navigating Then
             Dim val As New ValidationResults
-            Dim validationStatus As String = String.Empty
             Dim errorService As IErrorMessageService = WorkItem.Services.Get(Of IErrorMessageService)(True)
             Dim errorList As New ClientList(Of cErrorMessage)
             Dim errors As Boolean = False
@@ -529,7 +524,7 @@ Public Class NutritionEducationPresenter
                 Dim Copy As Object = WorkItem.RootWorkItem.State("NutritionCopy")
                 ' Adds error 10054 only when "NutritionCopy" is set and holds False. When it
                 ' is Nothing, for example after ClearWorkItemVariable, the check is skipped.
-                If CBool(Not (Copy Is Nothing) AndAlso CBool(Not Copy)) = True Then
+                If Copy IsNot Nothing AndAlso Not Copy Then
                     Dim error1 As cErrorMessage = errorService.GetErrorMessage(10054)
                     error1.PublicErrorDc = String.Format(error1.PublicErrorDc, "Copy Nutrition Education")
                     errorList.Add(error1)
