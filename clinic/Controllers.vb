@@ -38,7 +38,8 @@ End Namespace
 
 Namespace ErrorMessageController.Interface.BusinessEntities
     ''' <summary>
-    ''' PublicErrorDc is a format text. MessageBoxType 16 blocks a save; 48, 32 and 64 warn.
+    ''' PublicErrorDc is a format text. MessageBoxType is a MsgBoxStyle: Critical blocks a save;
+    ''' Exclamation, Question and Information warn.
     ''' </summary>
     Public Class cErrorMessage
         Public Property ErrorId As Integer

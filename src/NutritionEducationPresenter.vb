@@ -546,9 +546,9 @@ Public Class NutritionEducationPresenter
                 Dim error1 As cErrorMessage = errorService.GetErrorMessage(Convert.ToInt32(result.Message))
                 error1.PublicErrorDc = String.Format(error1.PublicErrorDc, result.Parameters)
 
-                If error1.MessageBoxType = 16 OrElse error1.MessageBoxType = 48 Then
+                If error1.MessageBoxType = MsgBoxStyle.Critical OrElse error1.MessageBoxType = MsgBoxStyle.Exclamation Then
                     errorList.Add(error1)
-                    If error1.MessageBoxType <> 48 Then
+                    If error1.MessageBoxType <> MsgBoxStyle.Exclamation Then
                         _strErrorMsg.AppendLine(error1.PublicErrorDc)
                     End If
                 End If
@@ -562,13 +562,13 @@ Public Class NutritionEducationPresenter
             ' decision below.
             DisplayErrorMessages(errorList)
             ' Sets the result of Validate. Any listed error whose MessageBoxType has a value
-            ' other than 48, 32 or 64 blocks the save. The builder is replaced each time, so
-            ' it ends up holding only the last blocking message. Errors with no MessageBoxType
-            ' never block.
+            ' other than Exclamation, Question or Information blocks the save. The builder is
+            ' replaced each time, so it ends up holding only the last blocking message. Errors
+            ' with no MessageBoxType never block.
             For Each empl As cErrorMessage In errorList
 
                 If empl.MessageBoxType.HasValue Then
-                    If empl.MessageBoxType = 48 Or empl.MessageBoxType = 32 Or empl.MessageBoxType = 64 Then
+                    If empl.MessageBoxType = MsgBoxStyle.Exclamation Or empl.MessageBoxType = MsgBoxStyle.Question Or empl.MessageBoxType = MsgBoxStyle.Information Then
                     Else
                         _strErrorMsg = New StringBuilder
                         _strErrorMsg.AppendLine(empl.PublicErrorDc)
