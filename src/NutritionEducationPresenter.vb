@@ -491,9 +491,9 @@ Public Class NutritionEducationPresenter
                         End If
                     Next
                     If Not errors Then
-                        Dim error1 As cErrorMessage = errorService.GetErrorMessage(2999)
-                        error1.PublicErrorDc = String.Format(error1.PublicErrorDc, "Interview Record")
-                        errorList.Add(error1)
+                        Dim interviewError As cErrorMessage = errorService.GetErrorMessage(2999)
+                        interviewError.PublicErrorDc = String.Format(interviewError.PublicErrorDc, "Interview Record")
+                        errorList.Add(interviewError)
                     End If
                 End If
             End If
@@ -501,33 +501,33 @@ Public Class NutritionEducationPresenter
             ' Counseling points and a refusal together are contradictory, so error 4400 is
             ' raised. The check below does the same for pamphlets.
             If item.cParticipantCounselingPointList.Count > 0 And item.RefusedIn Then
-                Dim err1 As cErrorMessage = errorService.GetErrorMessage(4400)
-                err1.PublicErrorDc = String.Format(err1.PublicErrorDc, "Nutrition Education Covered and Refused Nutrition Education Class")
-                errorList.Add(err1)
+                Dim refusalError As cErrorMessage = errorService.GetErrorMessage(4400)
+                refusalError.PublicErrorDc = String.Format(refusalError.PublicErrorDc, "Nutrition Education Covered and Refused Nutrition Education Class")
+                errorList.Add(refusalError)
             End If
 
             If item.cParticipantPamphletList.Count > 0 And item.RefusedIn Then
-                Dim err1 As cErrorMessage = errorService.GetErrorMessage(4400)
-                err1.PublicErrorDc = String.Format(err1.PublicErrorDc, "Pamphlet Covered and Refused Nutrition Education Class")
-                errorList.Add(err1)
+                Dim refusalError As cErrorMessage = errorService.GetErrorMessage(4400)
+                refusalError.PublicErrorDc = String.Format(refusalError.PublicErrorDc, "Pamphlet Covered and Refused Nutrition Education Class")
+                errorList.Add(refusalError)
             End If
 
             ' Pamphlets alone do not satisfy this. At least one counseling point or a refusal
             ' is required.
             If item.cParticipantCounselingPointList.Count <= 0 And item.RefusedIn = False Then
-                Dim error3 As cErrorMessage = errorService.GetErrorMessage(9001)
-                error3.PublicErrorDc = String.Format(error3.PublicErrorDc, "Nutrition Education Covered")
-                errorList.Add(error3)
+                Dim coveredError As cErrorMessage = errorService.GetErrorMessage(9001)
+                coveredError.PublicErrorDc = String.Format(coveredError.PublicErrorDc, "Nutrition Education Covered")
+                errorList.Add(coveredError)
             End If
 
             If Not item Is Nothing Then
-                Dim Copy As Object = WorkItem.RootWorkItem.State("NutritionCopy")
+                Dim nutritionCopy As Object = WorkItem.RootWorkItem.State("NutritionCopy")
                 ' Adds error 10054 only when "NutritionCopy" is set and holds False. When it
                 ' is Nothing, for example after ClearWorkItemVariable, the check is skipped.
-                If Copy IsNot Nothing AndAlso Not Copy Then
-                    Dim error1 As cErrorMessage = errorService.GetErrorMessage(10054)
-                    error1.PublicErrorDc = String.Format(error1.PublicErrorDc, "Copy Nutrition Education")
-                    errorList.Add(error1)
+                If nutritionCopy IsNot Nothing AndAlso Not nutritionCopy Then
+                    Dim copyError As cErrorMessage = errorService.GetErrorMessage(10054)
+                    copyError.PublicErrorDc = String.Format(copyError.PublicErrorDc, "Copy Nutrition Education")
+                    errorList.Add(copyError)
                 End If
             End If
 
@@ -535,21 +535,21 @@ Public Class NutritionEducationPresenter
             ' These status codes always raise error 10437, whatever else is entered.
             Select Case lstParticipantStatus
                 Case "W", "D", "I", "P", "T"
-                    Dim error4 As cErrorMessage = errorService.GetErrorMessage(10437)
-                    error4.PublicErrorDc = String.Format(error4.PublicErrorDc, "Participant's", Participant.FormattedWICStatus)
-                    errorList.Add(error4)
+                    Dim statusError As cErrorMessage = errorService.GetErrorMessage(10437)
+                    statusError.PublicErrorDc = String.Format(statusError.PublicErrorDc, "Participant's", Participant.FormattedWICStatus)
+                    errorList.Add(statusError)
 
             End Select
 
             For Each result As WICValidationResult In val
 
-                Dim error1 As cErrorMessage = errorService.GetErrorMessage(Convert.ToInt32(result.Message))
-                error1.PublicErrorDc = String.Format(error1.PublicErrorDc, result.Parameters)
+                Dim resultError As cErrorMessage = errorService.GetErrorMessage(Convert.ToInt32(result.Message))
+                resultError.PublicErrorDc = String.Format(resultError.PublicErrorDc, result.Parameters)
 
-                If error1.MessageBoxType = MsgBoxStyle.Critical OrElse error1.MessageBoxType = MsgBoxStyle.Exclamation Then
-                    errorList.Add(error1)
-                    If error1.MessageBoxType <> MsgBoxStyle.Exclamation Then
-                        _strErrorMsg.AppendLine(error1.PublicErrorDc)
+                If resultError.MessageBoxType = MsgBoxStyle.Critical OrElse resultError.MessageBoxType = MsgBoxStyle.Exclamation Then
+                    errorList.Add(resultError)
+                    If resultError.MessageBoxType <> MsgBoxStyle.Exclamation Then
+                        _strErrorMsg.AppendLine(resultError.PublicErrorDc)
                     End If
                 End If
             Next
@@ -565,13 +565,13 @@ Public Class NutritionEducationPresenter
             ' other than Exclamation, Question or Information blocks the save. The builder is
             ' replaced each time, so it ends up holding only the last blocking message. Errors
             ' with no MessageBoxType never block.
-            For Each empl As cErrorMessage In errorList
+            For Each listedError As cErrorMessage In errorList
 
-                If empl.MessageBoxType.HasValue Then
-                    If empl.MessageBoxType = MsgBoxStyle.Exclamation Or empl.MessageBoxType = MsgBoxStyle.Question Or empl.MessageBoxType = MsgBoxStyle.Information Then
+                If listedError.MessageBoxType.HasValue Then
+                    If listedError.MessageBoxType = MsgBoxStyle.Exclamation Or listedError.MessageBoxType = MsgBoxStyle.Question Or listedError.MessageBoxType = MsgBoxStyle.Information Then
                     Else
                         _strErrorMsg = New StringBuilder
-                        _strErrorMsg.AppendLine(empl.PublicErrorDc)
+                        _strErrorMsg.AppendLine(listedError.PublicErrorDc)
                     End If
                 End If
 
