@@ -44,9 +44,7 @@ Public Class NutritionEducationPresenter
 #Region "Events Raised by the Presenter"
     <EventPublication("ShowMessages", PublicationScope.Global)> _
     Public Event SendErrorMessages As EventHandler(Of EventArgs(Of ClientList(Of cErrorMessage)))
-#End Region
 
-#Region "Events Raised by the Presenter"
     <EventPublication("CopyCompletedNtrnEdu", PublicationScope.Global)> _
     Public Event LoadCopyCompletedNtrnEdu As EventHandler(Of EventArgs(Of cCompletedNtrEd))
 #End Region
