@@ -458,7 +458,7 @@ Public Class NutritionEducationPresenter
             Dim val As New ValidationResults
             Dim errorService As IErrorMessageService = WorkItem.Services.Get(Of IErrorMessageService)(True)
             Dim errorList As New ClientList(Of cErrorMessage)
-            Dim errors As Boolean = False
+            Dim interviewedToday As Boolean = False
             Dim err As cErrorMessage
             If _strErrorMsg Is Nothing Then
                 _strErrorMsg = New StringBuilder
@@ -480,15 +480,15 @@ Public Class NutritionEducationPresenter
 
                     For Each ic As cInterviewChild In Participant.cInterviewChildList
                         If ic.RecordedDt.Date = (Date.Now.Date) Then
-                            errors = True
+                            interviewedToday = True
                         End If
                     Next
                     For Each ii As cInterviewInfant In Participant.cInterviewInfantList
                         If ii.RecordedDt.Date = (Date.Now.Date) Then
-                            errors = True
+                            interviewedToday = True
                         End If
                     Next
-                    If Not errors Then
+                    If Not interviewedToday Then
                         Dim interviewError As cErrorMessage = errorService.GetErrorMessage(2999)
                         interviewError.PublicErrorDc = String.Format(interviewError.PublicErrorDc, "Interview Record")
                         errorList.Add(interviewError)
